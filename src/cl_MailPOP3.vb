@@ -1,0 +1,56 @@
+Imports Limilabs.Mail
+Imports Limilabs.Client
+Imports TelviMex.Core
+Public Class cl_MailPOP3
+    Inherits clMailsConverter
+    Public Function VerbindungTesten(ByVal Anmeldung As cl_Mail_Postfach) As Boolean
+
+        Return False
+    End Function
+    Private Function GetPOP3(ByVal anmeldung As cl_Mail_Postfach) As Limilabs.Client.POP3.Pop3
+        Try
+            Dim imap As New Limilabs.Client.POP3.Pop3()
+            If anmeldung.Posteingang.SSL = True Then
+                imap.ConnectSSL(anmeldung.Posteingang.Server)
+            Else
+
+                imap.Connect(anmeldung.Posteingang.Server)
+            End If
+
+            imap.UseBestLogin(anmeldung.Posteingang.Benutzer, anmeldung.Posteingang.Passwort)
+            If imap.Connected = True Then
+                GetPOP3 = imap
+            Else
+                GetPOP3 = Nothing
+            End If
+
+        Catch ex As Exception
+            SYRINEXLog.Write(ex, Me)
+            GoTo Ende
+        End Try
+        Exit Function
+Ende:
+        GetPOP3 = Nothing
+    End Function
+    Public Function GetMails(ByVal anmeldung As cl_Mail_Postfach) As cl_SYRINEXMail_Inhalt()
+        Try
+            Dim Mails As New List(Of cl_SYRINEXMail_Inhalt)
+            Using imap As Limilabs.Client.POP3.Pop3 = GetPOP3(anmeldung)
+                For Each uid As String In imap.GetAll
+                    Dim msg As Byte() = imap.GetMessageByUID(uid)
+                    Dim builder As IMailBuilder = New MailBuilder()
+                    Dim email As Limilabs.Mail.IMail = builder.CreateFromEml(msg)
+                    Mails.Add(MailtoSYRINEXMail(email, uid))
+                Next
+
+            End Using
+            Return Mails.ToArray
+        Catch ex As Exception
+            GoTo Ende
+        End Try
+Ende:
+
+
+        Return Nothing
+    End Function
+End Class

@@ -1,0 +1,4 @@
+Public Class mPublic
+    Public SchnellBeenden As Boolean = False
+
+End Class
