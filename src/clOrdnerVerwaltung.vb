@@ -5,8 +5,7 @@ Imports System.Data.SqlClient
 Public Class clOrdnerVerwaltung
     Public Function GetFolders(Postfach As cl_Mail_Postfach) As String
         Dim mail As New cl_MailIMAP
-        mail.GetFolders(Postfach)
-        Return Nothing
+        Return mail.GetFolders(Postfach)
     End Function
 
     ''' <summary>

@@ -4,7 +4,7 @@ Public Class clSYRINEXMail
     Private WithEvents MailsEmpfangen As New clMailsEmpfangen
     Private MailsSeden As New clMailsSenden
     Public Sub sSchnellBeenden()
-        mDatenbankPublic.SchnellBeenden = True
+        mPublic.SchnellBeenden = True
     End Sub
     Public Function GetPostfach(ID As Integer) As cl_Mail_Postfach
         Return PostfachManager.GetPostfach(ID)
@@ -41,7 +41,7 @@ Public Class clSYRINEXMail
     End Sub
     Public Function TestPostfaecher(Postfach As cl_Mail_Postfach) As String
         Dim Ordner As New clOrdnerVerwaltung
-        Ordner.GetFolders(Postfach)
+        Return Ordner.GetFolders(Postfach)
     End Function
     Private Sub MailsEmpfangen_WorkEvents(Info As String) Handles MailsEmpfangen.WorkEvents
         RaiseEvent WorkEvents(Info)

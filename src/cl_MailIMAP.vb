@@ -168,8 +168,17 @@ Ende:
             Imap.Dispose()
         End Using
     End Function
+    Public Sub DeleteMails(anmeldung As cl_Mail_Postfach, UIDS() As String)
+        Using imap = GetImap(anmeldung)
+            If imap IsNot Nothing Then
+                For Each uid As String In UIDS
+                    imap.DeleteMessageByUID(Long.Parse(uid))
+                Next
+            End If
+        End Using
+    End Sub
     Public Function GetFolders(anmeldung As cl_Mail_Postfach) As String
-        Return GetImap(anmeldung).GetFolders.ToString
+        Return String.Join(";", GetImap(anmeldung).GetFolders)
 
     End Function
 End Class

@@ -11,10 +11,10 @@ Public Class cl_MailPOP3
         Try
             Dim imap As New Limilabs.Client.POP3.Pop3()
             If anmeldung.Posteingang.SSL = True Then
-                imap.ConnectSSL(anmeldung.Posteingang.Server)
+                If anmeldung.Posteingang.Port > 0 Then imap.ConnectSSL(anmeldung.Posteingang.Server, anmeldung.Posteingang.Port) Else imap.ConnectSSL(anmeldung.Posteingang.Server)
             Else
 
-                imap.Connect(anmeldung.Posteingang.Server)
+                If anmeldung.Posteingang.Port > 0 Then imap.Connect(anmeldung.Posteingang.Server, anmeldung.Posteingang.Port) Else imap.Connect(anmeldung.Posteingang.Server)
             End If
 
             imap.UseBestLogin(anmeldung.Posteingang.Benutzer, anmeldung.Posteingang.Passwort)
@@ -53,4 +53,13 @@ Ende:
 
         Return Nothing
     End Function
+    Public Sub DeleteMails(anmeldung As cl_Mail_Postfach, UIDS() As String)
+        Using imap As Limilabs.Client.POP3.Pop3 = GetPOP3(anmeldung)
+            If imap IsNot Nothing Then
+                For Each uid As String In UIDS
+                    imap.DeleteMessageByUID(uid)
+                Next
+            End If
+        End Using
+    End Sub
 End Class

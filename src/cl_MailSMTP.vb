@@ -18,9 +18,9 @@ Public Class cl_MailSMTP
 
             Using smtp = New Smtp()
                 If Anmeldung.Postausgang.SSL = True Then
-                    smtp.ConnectSSL(Anmeldung.Postausgang.Server)
+                    If Anmeldung.Postausgang.Port > 0 Then smtp.ConnectSSL(Anmeldung.Postausgang.Server, Anmeldung.Postausgang.Port) Else smtp.ConnectSSL(Anmeldung.Postausgang.Server)
                 Else
-                    smtp.Connect(Anmeldung.Postausgang.Server)
+                    If Anmeldung.Postausgang.Port > 0 Then smtp.Connect(Anmeldung.Postausgang.Server, Anmeldung.Postausgang.Port) Else smtp.Connect(Anmeldung.Postausgang.Server)
                 End If
                 If Anmeldung.Posteingang.STARTTLS Then
                     AddHandler smtp.ServerCertificateValidate, AddressOf Validate

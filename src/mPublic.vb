@@ -1,4 +1,4 @@
-Public Class mPublic
+Public Module mPublic
     Public SchnellBeenden As Boolean = False
 
-End Class
+End Module
