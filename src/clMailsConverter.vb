@@ -66,7 +66,7 @@ Public Class clMailsConverter
 
         For Each e In Mail.Visuals
             Dim visu As Limilabs.Mail.MIME.MimeData = builder.AddVisual(e)
-            Dim ID As String = e.Remove(0, e.LastIndexOf("\") + 1)
+            Dim ID As String = IO.Path.GetFileName(e)
 
 
             visu.ContentId = ID

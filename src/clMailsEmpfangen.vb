@@ -44,7 +44,7 @@ Public Class clMailsEmpfangen
             Dim archivordner As String = Path.Combine(Anmeldung.MailArchiv, "Posteingang")
             If Directory.Exists(archivordner) = False Then Directory.CreateDirectory(archivordner)
             Dim Importiert As New List(Of iSYRINEXMailReceiver.MailimportList)
-            For Each Mail In Mails
+            For Each Mail As cl_SYRINEXMail_Inhalt In Mails
                 If mPublic.SchnellBeenden Then Exit For
                 If gespeicherteUIDs.Contains(Mail.UID) Then Continue For
                 If Anmeldung.Regel(cl_Mail_Postfach.RegelNamen.ExchangeMode) AndAlso Mail.MessageID <> "" AndAlso gespeicherteMessageIDs.Contains(Mail.MessageID) Then Continue For

@@ -20,20 +20,11 @@ Public Class clRTFMail2HTML
     ''' neither read nor written.
     ''' </summary>
     Public Sub New(rtf As String, ByRef base64data As String, embeddedimages As List(Of String))
-        rtfInhalt = If(rtf, "")
+        rtfInhalt = rtf
         bilder = embeddedimages
     End Sub
 
-    ''' <summary>
-    ''' A body that is not RTF at all (RtfPipe would refuse it) is taken as plain text and
-    ''' written as HTML-encoded lines.
-    ''' </summary>
     Public Sub Export()
-        If Not rtfInhalt.TrimStart().StartsWith("{\rtf") Then
-            Dim zeilen() As String = rtfInhalt.Replace(vbCrLf, vbLf).Replace(vbCr, vbLf).Split(CChar(vbLf))
-            html = "<html><body>" & String.Join("<br>", zeilen.Select(Function(z) Net.WebUtility.HtmlEncode(z))) & "</body></html>"
-            Return
-        End If
         Dim settings As RtfHtmlSettings = New RtfHtmlSettings().WithFullDocument()
         settings.ImageUriGetter = AddressOf BildSpeichern
         html = Rtf.ToHtml(New RtfSource(New StringReader(rtfInhalt)), settings)

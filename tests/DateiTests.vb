@@ -27,13 +27,13 @@ Public Class DateiTests
         Dim MailID = CInt(Wert("Insert Into Emails (Postfach,ArchivPfad) VALUES (@p0,@p1)", Postfach.ID, Datei))
         Dim Ziel = Path.Combine(Postfach.MailArchiv, "Spam", "m.eml")
 
-        New clOrdnerVerwaltung().MoveMailToFolder(Postfach, MailID, Postfach.Ordner(2).ID)
+        Call New clOrdnerVerwaltung().MoveMailToFolder(Postfach, MailID, Postfach.Ordner(2).ID)
         Assert.False(File.Exists(Datei))
         Assert.True(File.Exists(Ziel))
         Assert.Equal(Ziel, Wert("Select ArchivPfad from Emails where ID=@p0", MailID))
 
         File.Delete(Ziel)
-        New clOrdnerVerwaltung().MoveMailToFolder(Postfach, MailID, Postfach.Ordner(3).ID)
+        Call New clOrdnerVerwaltung().MoveMailToFolder(Postfach, MailID, Postfach.Ordner(3).ID)
         Assert.Equal(Ziel, Wert("Select ArchivPfad from Emails where ID=@p0", MailID))
     End Sub
 
@@ -42,7 +42,7 @@ Public Class DateiTests
         Dim AES As New AES_versschlüsseln
         Assert.Equal("Grüße 123", AES.Entschlüsseln(AES.Verschlüsseln("Grüße 123", "Schlüssel"), "Schlüssel"))
         ' Made once with the key "Schlüssel": the wrong key fails its padding.
-        Assert.Equal("", AES.Entschlüsseln("rzUcWASlcmS3ReCfPvb+lkVYVgyXdLzf6EHUfUG7L8Y=", "falsch"))
+        Assert.Equal("", AES.Entschlüsseln("dJc3B1HbDxp3gFScCIZe0nFdq4EpVz6nxE3VK4XnJVY=", "falsch"))
         Dim Datei = Path.Combine(Path.GetTempPath, Guid.NewGuid.ToString("N"), "geheim.txt")
         AES.datei_schreiben(Datei, "Zeile 1" & vbCrLf & "Zeile 2")
         Assert.DoesNotContain("Zeile", File.ReadAllText(Datei))

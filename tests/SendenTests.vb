@@ -13,7 +13,7 @@ Public Class SendenTests
         Return New cl_SYRINEXMail_Inhalt With {
             .DBID = CInt(Wert("Insert Into Emails (Postfach,Art,Betreff,Inhalt,AdresseID) VALUES (@p0,1,@p1,'Guten Tag',@p2)", Postfach.ID, Betreff, AdresseID)),
             .Empfaenger = "kunde@example.org", .Bezeichnung = Betreff,
-            .RTFInhalt = "{\rtf1\ansi Guten Tag,\par hier das Bild: {\pict\pngblip\picw1\pich1 " & Bild & "}\par Gr\u252?\'fce}"}
+            .RTFInhalt = "{\rtf1\ansi Guten Tag,\par hier das Bild: {\pict\pngblip\picw1\pich1 " & Bild & "}\par Gr\u252?\'dfe}"}
     End Function
 
     <Fact>
@@ -88,7 +88,7 @@ Public Class SendenTests
         Dim Postfach = NeuesPostfach()
         Postfach.AutoImport = True
         Postfach.AutoResponseSenden = True
-        Postfach.AutoResponseVorlageID = CInt(Wert("Insert Into Mail_Vorlagen (Bezeichnung,Inhalt) VALUES ('Eingang','{\rtf1 Ihr Ticket [Ticketnummer] ist angelegt.}')"))
+        Postfach.AutoResponseVorlageID = CInt(Wert("Insert Into Mail_Vorlagen (Inhalt) VALUES ('{\rtf1 Ihr Ticket [Ticketnummer] ist angelegt.}')"))
         Dim Betreff = "Frage " & Guid.NewGuid.ToString("N")
         Posteingang(NeueMail("frager@example.org", Betreff, "Wie geht das?"))
         Mail.LoadNewMailsV2(Postfach)

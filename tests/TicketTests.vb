@@ -49,7 +49,7 @@ Public Class TicketTests
     Public Sub MailZuTicket_AdresseAusManagerOderNachRegelAdressenAnlegen()
         Verbinden(MitManager:=True)
         Dim Absender = Guid.NewGuid.ToString("N") & "@example.org"
-        Dim Fremd = CInt(db.Fremd.SQLausführen("Insert Into adressen (Name,`E-Mail`) VALUES ('Manager GmbH','" & Absender & "')").Rows(0)(0))
+        Dim Fremd = CInt(db.Fremd.SQLausführen("Insert Into adressen (Name1,`E-Mail`) VALUES ('Manager GmbH','" & Absender & "')").Rows(0)(0))
         Dim Ticket As New clTemplateTicket
         Mail.MailZuTicket(Ticket, MailVon(Absender))
         Assert.Equal(Ticket.AdresseID, CInt(Wert("Select ID from adressen where Fremd_ID=@p0", Fremd)))
@@ -105,7 +105,7 @@ Public Class TicketTests
 
     <Fact>
     Public Sub GetNewMailUndGetEMailAnswere_FuellenDieVorlage()
-        Dim Vorlage = Wert("Insert Into Mail_Vorlagen (Inhalt) VALUES ('{\rtf1 Hallo,\par [Mitarbeiter_Antwort]\par [Problem_Beschreibung]\par [Mitarbeiter_Name]}')")
+        Dim Vorlage = CInt(Wert("Insert Into Mail_Vorlagen (Inhalt) VALUES ('{\rtf1 Hallo,\par [Mitarbeiter_Antwort]\par [Problem_Beschreibung]\par [Mitarbeiter_Name]}')"))
         Dim TicketMail As New clTicketzuMail
         Assert.Equal("Hallo," & vbLf & vbLf & vbLf & "Max", Text(TicketMail.GetNewMail(Vorlage, "Max")).Replace(vbCr, ""))
         Assert.Equal("Hallo," & vbLf & vbLf & "Frage" & vbLf & "Max", Text(TicketMail.GetEMailAnswere(Vorlage, "{\rtf1 Frage}", "Max")).Replace(vbCr, ""))

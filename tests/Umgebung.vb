@@ -17,6 +17,7 @@ Public Module Umgebung
     Public ReadOnly Benutzer As String = Einstellung("TELVIMEX_MAIL_USER", "ticket")
     Public ReadOnly Passwort As String = Einstellung("TELVIMEX_MAIL_PASSWORD", "geheim")
     Private ReadOnly DbPort As String = Einstellung("TELVIMEX_DB_PORT", "3307")
+    Private Aufgeraeumt As Boolean
 
     Private Function Einstellung(Name As String, Standard As String) As String
         Return If(Environment.GetEnvironmentVariable(Name), Standard)
@@ -26,6 +27,9 @@ Public Module Umgebung
     Public Sub Verbinden(Optional MitManager As Boolean = False)
         db.Ticket = New clDatenbank("my", $"Server=127.0.0.1;Port={DbPort};Database=telvimex;User ID=telvimex;Password=telvimex")
         db.Fremd = If(MitManager, New clDatenbank("my", $"Server=127.0.0.1;Port={DbPort};Database=telvimex_manager;User ID=telvimex;Password=telvimex"), Nothing)
+        ' Mailboxes of earlier runs are marked deleted once, so that GetAllAccounts loads only this run's.
+        If Not Aufgeraeumt Then Sql("Update Postfaecher set Geloescht=1 where Bezeichnung='Support'")
+        Aufgeraeumt = True
     End Sub
 
     ''' <summary>Runs SQL with the values as @p0, @p1, ...</summary>
@@ -67,7 +71,7 @@ Public Module Umgebung
         Using c = ImapVerbindung()
             c.Inbox.Open(FolderAccess.ReadWrite)
             If c.Inbox.Count > 0 Then
-                c.Inbox.AddFlags(Search.UniqueIdRange.All, MessageFlags.Deleted, True)
+                c.Inbox.AddFlags(UniqueIdRange.All, MessageFlags.Deleted, True)
                 c.Inbox.Expunge()
             End If
             For Each m In Mails
