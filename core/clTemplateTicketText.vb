@@ -1,11 +1,7 @@
 Imports DevExpress.XtraRichEdit
 
-''' <summary>
-''' Ein Text eines Untertickets (Zeile in TicketTexte). MailID = 0 heißt: stammt aus keiner Mail.
-''' ID wird beim Speichern gesetzt.
-''' </summary>
+''' <summary>Ein Text eines Untertickets (Zeile in TicketTexte). MailID = 0: stammt aus keiner Mail.</summary>
 Public Class clTemplateTicketText
-    Public Property ID As Integer
     Public Property Datum As Date
     Public Property VonHeader As String
     Public Property PlainText As String
@@ -15,7 +11,7 @@ Public Class clTemplateTicketText
     ''' <summary>Setzt RtfText und PlainText aus HTML, über die Rich-Text-Engine.</summary>
     Public Sub SetHTMLText(html As String)
         Dim server As New RichEditDocumentServer
-        server.HtmlText = If(html, "")
+        server.HtmlText = html
         RtfText = server.RtfText
         PlainText = server.Text
     End Sub

@@ -1,66 +1,30 @@
-Imports System.Data.SqlClient
 Imports DevExpress.XtraRichEdit
 
-''' <summary>
-''' Baut aus den Texten (TicketTexte) eines Untertickets den Verlauf als ein RTF-Dokument.
-''' </summary>
+''' <summary>Baut aus den Texten (TicketTexte) eines Untertickets den Verlauf als ein RTF.</summary>
 Public Class cl_TicketTexteFunktionen
 
     ''' <summary>
-    ''' Die Texte des Untertickets TicketsID als ein RTF.
-    ''' NurErsterText: nur der erste (älteste) Text. Sonst KompletterVerlauf: alle Texte, der neueste
-    ''' zuerst, je durch eine Leerzeile getrennt; ohne KompletterVerlauf nur der neueste Text.
-    ''' MitHeader: über jedem Text eine Zeile "Datum VonHeader", mit GruppenNameHeader (wenn nicht
-    ''' leer) anstelle von VonHeader. OhneEigeneEmails: Texte, deren MailID eine von hier gesendete
-    ''' E-Mail ist (Emails.Gesendet = 1), fallen weg. Von jedem Text wird RtfText genommen, wenn
-    ''' gesetzt, sonst PlainText. Ohne Texte ein leeres RTF-Dokument.
+    ''' KompletterVerlauf: alle Texte, der neueste zuerst; sonst der älteste zuerst, und mit
+    ''' NurErsterText nur dieser. MitHeader: über jedem Text eine Zeile "Datum VonHeader" (der
+    ''' GruppenNameHeader, wenn gesetzt, an Stelle von VonHeader). OhneEigeneEmails: Texte zu von
+    ''' hier gesendeten E-Mails (Emails.Gesendet = 1) fallen weg. RtfText, wenn gesetzt, sonst PlainText.
     ''' </summary>
     Public Function AllesNeuAufBauen(TicketsID As Integer, KompletterVerlauf As Boolean, MitHeader As Boolean, OhneEigeneEmails As Boolean, GruppenNameHeader As String, NurErsterText As Boolean) As String
-        Try
-            Dim sql As String = "Select tt.ID,tt.Datum,tt.VonHeader,tt.PlainText,tt.RtfText,tt.MailID from TicketTexte tt where tt.TicketsID=@TicketsID"
-            If OhneEigeneEmails Then
-                sql &= " and (tt.MailID is null or tt.MailID not in (Select e.ID from Emails e where e.Gesendet = 1))"
-            End If
-            If NurErsterText Or Not KompletterVerlauf Then
-                ' Ein einzelner Text: der älteste (NurErsterText) bzw. der neueste.
-                If NurErsterText Then
-                    sql = sql.Replace("Select tt.ID", "Select Top 1 tt.ID") & " Order By tt.Datum,tt.ID"
-                Else
-                    sql = sql.Replace("Select tt.ID", "Select Top 1 tt.ID") & " Order By tt.Datum Desc,tt.ID Desc"
-                End If
-            Else
-                sql &= " Order By tt.Datum Desc,tt.ID Desc"
-            End If
-            Dim dt As DataTable = db.Ticket.SQLausführen(sql, {New SqlParameter With {.ParameterName = "@TicketsID", .Value = TicketsID}})
+        Dim sql As String = "Select " & If(NurErsterText, "Top 1 ", "") & "Datum, VonHeader, PlainText, RtfText from TicketTexte where TicketsID=" & TicketsID
+        If OhneEigeneEmails Then sql &= " and (MailID is null or MailID not in (Select ID from Emails where Gesendet = 1))"
+        sql &= If(KompletterVerlauf, " Order By Datum Desc, ID Desc", " Order By Datum, ID")
 
-            Dim server As New RichEditDocumentServer
-            Dim erster As Boolean = True
-            For Each r As DataRow In dt.Rows
-                If Not erster Then server.Document.AppendText(vbCrLf)
-                erster = False
-                If MitHeader Then
-                    Dim kopf As String = SYRINEXConvert.ToStr(r("VonHeader"))
-                    If If(GruppenNameHeader, "") <> "" Then kopf = GruppenNameHeader
-                    Dim datum As String = ""
-                    If r("Datum") IsNot DBNull.Value Then datum = CDate(r("Datum")).ToString("dd.MM.yyyy HH:mm")
-                    server.Document.AppendText((datum & " " & kopf).Trim & vbCrLf)
-                End If
-                Dim rtf As String = SYRINEXConvert.ToStr(r("RtfText"))
-                If rtf.TrimStart.StartsWith("{\rtf") Then
-                    server.Document.AppendRtfText(rtf)
-                ElseIf rtf.Trim <> "" Then
-                    ' Ein RtfText, der kein RTF ist, wird als Text genommen.
-                    server.Document.AppendText(rtf)
-                Else
-                    server.Document.AppendText(SYRINEXConvert.ToStr(r("PlainText")))
-                End If
-                server.Document.AppendText(vbCrLf)
-            Next
-            Return server.RtfText
-        Catch ex As Exception
-            SYRINEXLog.Write(ex, Me)
-            Throw
-        End Try
+        Dim server As New RichEditDocumentServer
+        For Each r As DataRow In db.Ticket.SQLausführen(sql).Rows
+            If MitHeader Then server.Document.AppendText(String.Format("{0} {1}", r("Datum"), If(GruppenNameHeader <> "", GruppenNameHeader, r("VonHeader"))) & vbCrLf)
+            If SYRINEXConvert.ToStr(r("RtfText")) <> "" Then
+                server.Document.AppendRtfText(r("RtfText"))
+            Else
+                server.Document.AppendText(SYRINEXConvert.ToStr(r("PlainText")))
+            End If
+            server.Document.AppendText(vbCrLf)
+        Next
+        Return server.RtfText
     End Function
 
 End Class

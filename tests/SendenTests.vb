@@ -88,7 +88,7 @@ Public Class SendenTests
         Dim Postfach = NeuesPostfach()
         Postfach.AutoImport = True
         Postfach.AutoResponseSenden = True
-        Postfach.AutoResponseVorlageID = CInt(Wert("Insert Into Mail_Vorlagen (Inhalt) VALUES ('{\rtf1 Ihr Ticket [Ticketnummer] ist angelegt.}')"))
+        Postfach.AutoResponseVorlageID = CInt(Wert("Insert Into Mail_Vorlagen (Inhalt) VALUES (@p0)", "{\rtf1 Ihr Ticket [Ticketnummer] ist angelegt.}"))
         Dim Betreff = "Frage " & Guid.NewGuid.ToString("N")
         Posteingang(NeueMail("frager@example.org", Betreff, "Wie geht das?"))
         Mail.LoadNewMailsV2(Postfach)

@@ -66,9 +66,9 @@ Public Class TicketTests
     Private Function NeuesUnterticket() As Integer
         Dim Status = Wert("Insert Into Ticket_Status (Bezeichnung) VALUES ('In Arbeit')")
         Dim Mitarbeiter = Wert("Insert Into mitarbeiter (Vorname,Name,E_Mail) VALUES ('Max','Mustermann','max@example.org')")
-        Dim Ansprechpartner = Wert("Insert Into Ansprechpartner (Anrede,Vorname,Name,Abteilung,EMail) VALUES ('Frau','Erika','Muster','Einkauf','erika@example.org')")
+        Dim Ansprechpartner = Wert("Insert Into Ansprechpartner (adresse,Anrede,Vorname,Name,Abteilung,EMail) VALUES (1,'Frau','Erika','Muster','Einkauf','erika@example.org')")
         Dim TicketID = Wert("Insert Into ticket (TicketNr,Bezeichnung,GUID,Status_ID) VALUES (4711,'Drucker defekt','0123456789abcdef0123456789abcdef',@p0)", Status)
-        Dim TicketsID = CInt(Wert("Insert Into tickets (TICKETID,Nr,Bezeichnung,Bearbeiter,ansprechpartner,Email_empfaenger,Email_CC,Bemerkung) VALUES (@p0,2,'Toner',@p1,@p2,'erika@example.org','chef@example.org','{\rtf1 Toner ist bestellt.}')", TicketID, Mitarbeiter, Ansprechpartner))
+        Dim TicketsID = CInt(Wert("Insert Into tickets (TICKETID,Nr,Bezeichnung,Bearbeiter,ansprechpartner,Email_empfaenger,Email_CC,Bemerkung) VALUES (@p0,2,'Toner',@p1,@p2,'erika@example.org','chef@example.org',@p3)", TicketID, Mitarbeiter, Ansprechpartner, "{\rtf1 Toner ist bestellt.}"))
         Sql("Insert Into ticket_bearbeiter (Tickets,Mitarbeiter) VALUES (@p0,@p1)", TicketsID, Mitarbeiter)
         Sql("Insert Into ticket_zeiten (Ticket_ID,Tickets_ID,Datum_von,Datum_bis,Dauer) VALUES (@p0,@p1,'2026-12-01 08:00','2026-12-01 09:30','01:30:00'),(@p0,@p1,'2026-12-02 10:00','2026-12-02 10:45','00:45:00')", TicketID, TicketsID)
         Sql("Insert Into TicketTexte (TicketID,TicketsID,Datum,VonHeader,PlainText) VALUES (@p0,@p1,'2026-12-01 08:00','Erika','Drucker druckt nicht.'),(@p0,@p1,'2026-12-02 10:00','Max','Toner fehlt.')", TicketID, TicketsID)
@@ -96,7 +96,7 @@ Public Class TicketTests
     <Fact>
     Public Sub MailErstellenFuerMail_NimmtDenGewaehltenTextUndDieAntwort()
         Dim TicketsID = NeuesUnterticket()
-        Dim Vorlage = Wert("Insert Into Mail_Vorlagen (Inhalt,Betreff) VALUES ('{\rtf1 [Mitarbeiter_Antwort]\par [Problem_Beschreibung]}','Ticket [Ticketnummer]')")
+        Dim Vorlage = Wert("Insert Into Mail_Vorlagen (Inhalt,Betreff) VALUES (@p0,@p1)", "{\rtf1 [Mitarbeiter_Antwort]\par [Problem_Beschreibung]}", "Ticket [Ticketnummer]")
         Dim TextID = Wert("Select Max(ID) from TicketTexte where TicketsID=@p0", TicketsID)
         Dim Ergebnis = New clTicketzuMail().MailErstellenFürMail(TicketsID, Vorlage, TextID, False)
         Assert.Equal("Ticket 4711", Ergebnis.Bezeichnung)
@@ -105,7 +105,7 @@ Public Class TicketTests
 
     <Fact>
     Public Sub GetNewMailUndGetEMailAnswere_FuellenDieVorlage()
-        Dim Vorlage = CInt(Wert("Insert Into Mail_Vorlagen (Inhalt) VALUES ('{\rtf1 Hallo,\par [Mitarbeiter_Antwort]\par [Problem_Beschreibung]\par [Mitarbeiter_Name]}')"))
+        Dim Vorlage = CInt(Wert("Insert Into Mail_Vorlagen (Inhalt) VALUES (@p0)", "{\rtf1 Hallo,\par [Mitarbeiter_Antwort]\par [Problem_Beschreibung]\par [Mitarbeiter_Name]}"))
         Dim TicketMail As New clTicketzuMail
         Assert.Equal("Hallo," & vbLf & vbLf & vbLf & "Max", Text(TicketMail.GetNewMail(Vorlage, "Max")).Replace(vbCr, ""))
         Assert.Equal("Hallo," & vbLf & vbLf & "Frage" & vbLf & "Max", Text(TicketMail.GetEMailAnswere(Vorlage, "{\rtf1 Frage}", "Max")).Replace(vbCr, ""))

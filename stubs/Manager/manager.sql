@@ -1,20 +1,16 @@
 -- Stands in for the database of the Manager program (another program, not part of TelviMex.Mail),
--- reached through db.Fremd. Only the tables and columns that TelviMex.Mail reads or writes:
--- addresses and contact persons to look up senders, Dokument for the contact history of sent mail.
--- For MariaDB/MySQL; safe to run again.
+-- reached through db.Fremd: only the tables and columns TelviMex.Mail reads or writes. MariaDB;
+-- safe to run again.
 
 CREATE TABLE IF NOT EXISTS adressen (
   adresse INT AUTO_INCREMENT PRIMARY KEY,
-  Suchbegriff VARCHAR(255),
   Name1 VARCHAR(255),
-  Name2 VARCHAR(255),
   `E-Mail` VARCHAR(255)
 ) DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE IF NOT EXISTS Ansprechpartner (
   ID INT AUTO_INCREMENT PRIMARY KEY,
   adresse INT,
-  Name VARCHAR(255),
   EMail VARCHAR(255)
 ) DEFAULT CHARSET=utf8mb4;
 
