@@ -11,7 +11,7 @@ Module Program
     End Function
 
     Sub Main()
-        Console.OutputEncoding = Text.Encoding.UTF8
+        Console.OutputEncoding = New Text.UTF8Encoding(False)
         db.Ticket = New clDatenbank("my", $"Server=127.0.0.1;Port={Einstellung("TELVIMEX_DB_PORT", "3307")};Database=telvimex;User ID=telvimex;Password=telvimex")
         If db.Ticket.SQLausführen("Select ID from Postfaecher where Bezeichnung='Beispiel'").Rows.Count = 0 Then
             Dim Passwort As String = New AES_versschlüsseln().Verschlüsseln(Einstellung("TELVIMEX_MAIL_PASSWORD", "geheim"), "<MAIL_PASSWORT_SCHLUESSEL>")

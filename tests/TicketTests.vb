@@ -13,7 +13,7 @@ Public Class TicketTests
         Return New RichEditDocumentServer With {.RtfText = Rtf}.Text
     End Function
 
-    ''' <summary>An .eml from the sender with one attachment, read as the ticket program reads it.</summary>
+    ''' <summary>An .eml from the sender with one attachment, archived with its Emails row, read as the ticket program reads it.</summary>
     Private Function MailVon(Absender As String) As cl_SYRINEXMail_Inhalt
         Dim m = NeueMail(Absender, "Rechnung falsch", "Die Rechnung stimmt nicht.")
         Dim Teile As New BodyBuilder With {.TextBody = "Die Rechnung stimmt nicht."}
@@ -21,7 +21,9 @@ Public Class TicketTests
         m.Body = Teile.ToMessageBody()
         Dim Datei = Path.GetTempFileName()
         m.WriteTo(Datei)
-        Return New clMailsConverter().MailtoSYRINEXMail(Mail.GetMailByFile(Datei), "1")
+        Dim Eingang = New clMailsConverter().MailtoSYRINEXMail(Mail.GetMailByFile(Datei), "1")
+        Eingang.DBID = CInt(Wert("Insert Into Emails (Art,ArchivPfad) VALUES (0,@p0)", Datei))
+        Return Eingang
     End Function
 
     <Fact>
@@ -56,10 +58,11 @@ Public Class TicketTests
 
         Verbinden()
         Dim Postfach = NeuesPostfach()
+        Postfach.AutoImport = True
         RegelSetzen(Postfach, cl_Mail_Postfach.RegelNamen.AdressenAnlegen)
         Absender = Guid.NewGuid.ToString("N") & "@example.org"
-        Ticket = New clMailzuTicket().MailZuTicket(New clTemplateTicket, MailVon("Neu Kunde <" & Absender & ">"), Postfach)
-        Assert.Equal("Neu Kunde", Wert("Select Name from adressen where ID=@p0 and EMail=@p1", Ticket.AdresseID, Absender))
+        Call New clMailzuTicket().PrüfeMail(Postfach, MailVon("Neu Kunde <" & Absender & ">"))
+        Assert.Equal("Neu Kunde", Wert("Select a.Name from adressen a inner join ticket t on t.AdresseID=a.ID where a.EMail=@p0", Absender))
     End Sub
 
     ''' <summary>A ticket with a sub-ticket, employee, contact, status, times, texts and file attachments.</summary>
