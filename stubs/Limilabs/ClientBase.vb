@@ -75,6 +75,16 @@ Namespace Limilabs.Client
             Service.Authenticate(user, password)
         End Sub
 
+        ''' <summary>The bytes of a raw message stream, which is closed afterwards.</summary>
+        Protected Shared Function ReadToEnd(source As IO.Stream) As Byte()
+            Using source
+                Using target As New IO.MemoryStream()
+                    source.CopyTo(target)
+                    Return target.ToArray()
+                End Using
+            End Using
+        End Function
+
         Public ReadOnly Property Connected As Boolean
             Get
                 Return Service.IsConnected

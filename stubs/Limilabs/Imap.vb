@@ -41,10 +41,7 @@ Namespace Limilabs.Client.IMAP
 
         ''' <summary>The raw message.</summary>
         Public Function GetMessageByUID(uid As Long) As Byte()
-            Using source As Stream = Folder.GetStream(ToUid(uid)), target As New MemoryStream()
-                source.CopyTo(target)
-                Return target.ToArray()
-            End Using
+            Return ReadToEnd(Folder.GetStream(ToUid(uid)))
         End Function
 
         ''' <summary>The HTML and plain text body parts; an unknown UID gives both Nothing.</summary>

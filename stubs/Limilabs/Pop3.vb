@@ -21,10 +21,7 @@ Namespace Limilabs.Client.POP3
         End Function
 
         Public Function GetMessageByUID(uid As String) As Byte()
-            Using source As Stream = Service.GetStream(IndexOf(uid)), target As New MemoryStream()
-                source.CopyTo(target)
-                Return target.ToArray()
-            End Using
+            Return ReadToEnd(Service.GetStream(IndexOf(uid)))
         End Function
 
         ''' <summary>Marks the message for deletion; the server deletes it at QUIT (Close/Dispose).</summary>
