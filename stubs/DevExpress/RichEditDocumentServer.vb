@@ -19,7 +19,7 @@ Namespace DevExpress.XtraRichEdit
 
         Public Property RtfText As String
             Get
-                Return Document.TextZuRtf(Document.Inhalt)
+                Return Document.RtfText
             End Get
             Set(value As String)
                 Document.Inhalt = Document.RtfZuText(value)
