@@ -14,6 +14,7 @@ Public Class clPostfachManager
     End Sub
 
     Public Function VerbindungTesten(Anmeldung As cl_Mail_Postfach) As Boolean
+        If Anmeldung.PosteingangProtokoll = cl_Mail_Postfach.MailVerbindungsProtokoll.POP3 Then Return New cl_MailPOP3().VerbindungTesten(Anmeldung)
         SetInterface(Anmeldung)
         Return SYRINEXMailReceiver.VerbindungTesten(Anmeldung)
     End Function

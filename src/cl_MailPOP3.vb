@@ -5,7 +5,9 @@ Public Class cl_MailPOP3
     Inherits clMailsConverter
     Public Function VerbindungTesten(ByVal Anmeldung As cl_Mail_Postfach) As Boolean
 
-        Return False
+        Using pop3 As Limilabs.Client.POP3.Pop3 = GetPOP3(Anmeldung)
+            Return pop3 IsNot Nothing
+        End Using
     End Function
     Private Function GetPOP3(ByVal anmeldung As cl_Mail_Postfach) As Limilabs.Client.POP3.Pop3
         Try

@@ -56,6 +56,8 @@ Public Class PostfachTests
     Public Sub VerbindungTesten_WahrMitRichtigemFalschMitFalschemPasswort()
         Assert.True(Mail.VerbindungTesten(Mail.GetPostfach(NeuesPostfachID())))
         Assert.False(Mail.VerbindungTesten(Mail.GetPostfach(NeuesPostfachID(PostfachPasswort:="falsch"))))
+        Assert.True(Mail.VerbindungTesten(Mail.GetPostfach(NeuesPostfachID("POP3"))))
+        Assert.False(Mail.VerbindungTesten(Mail.GetPostfach(NeuesPostfachID("POP3", PostfachPasswort:="falsch"))))
     End Sub
 
     <Fact>
