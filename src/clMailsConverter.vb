@@ -29,6 +29,7 @@ Public Class clMailsConverter
             Next
             If SYRINEXMail.Empfaenger.Substring(SYRINEXMail.Empfaenger.Length - 1) = ";" Then SYRINEXMail.Empfaenger = SYRINEXMail.Empfaenger.Remove(SYRINEXMail.Empfaenger.Length - 1)
         End If
+        If email.Cc IsNot Nothing AndAlso email.Cc.Count > 0 Then SYRINEXMail.CC = String.Join(";", email.Cc.Select(Function(a) a.Render))
         If email.MessageID IsNot Nothing Then
             SYRINEXMail.MessageID = email.MessageID
         End If

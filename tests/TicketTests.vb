@@ -16,6 +16,7 @@ Public Class TicketTests
     ''' <summary>An .eml from the sender with one attachment, archived with its Emails row, read as the ticket program reads it.</summary>
     Private Function MailVon(Absender As String) As cl_SYRINEXMail_Inhalt
         Dim m = NeueMail(Absender, "Rechnung falsch", "Die Rechnung stimmt nicht.")
+        m.Cc.Add(MailboxAddress.Parse("chef@firma.test"))
         Dim Teile As New BodyBuilder With {.TextBody = "Die Rechnung stimmt nicht."}
         Teile.Attachments.Add("rechnung.pdf", {1, 2, 3})
         m.Body = Teile.ToMessageBody()
@@ -43,6 +44,7 @@ Public Class TicketTests
         Assert.Equal("Rechnung falsch", Wert("Select Bezeichnung from ticket where ID=@p0", id))
         Dim TicketsID = Wert("Select ID from tickets where TICKETID=@p0", id)
         Assert.Equal(Absender, Wert("Select Email_empfaenger from tickets where ID=@p0", TicketsID))
+        Assert.Equal("chef@firma.test", Wert("Select Email_CC from tickets where ID=@p0", TicketsID))
         Assert.Contains("Die Rechnung stimmt nicht.", Wert("Select PlainText from TicketTexte where TicketsID=@p0", TicketsID).ToString)
         Assert.Equal(New Byte() {1, 2, 3}, Wert("Select Data from Ticket_Anhaenge where Tickets_ID=@p0", TicketsID))
     End Sub
