@@ -17,7 +17,7 @@ Public Class clMailsSenden
         Dim r As String
 
         'ANPASSEN FÜR HTML
-        If Mail.HTMLInhalt = "" And Mail.RTFInhalt IsNot "" Then
+        If Mail.HTMLInhalt = "" And Mail.RTFInhalt <> "" Then
             Dim embeddedimages As New List(Of String)
             Dim base64data As String = ""
             Dim mailConverter = New clRTFMail2HTML(Mail.RTFInhalt, base64data, embeddedimages)
@@ -47,7 +47,7 @@ Public Class clMailsSenden
             ' and nowhere else.
             If SendetÜberMailserver Then archivordner = Path.Combine(archivordner, "Offen")
             If Directory.Exists(archivordner) = False Then Directory.CreateDirectory(archivordner)
-            Dim Zielpfad As String = Path.Combine(archivordner, Date.Now.ToString.Replace(".", "").Replace(":", "").Replace(" ", "_") & ".eml")
+            Dim Zielpfad As String = Path.Combine(archivordner, Date.Now.ToString.Replace(".", "").Replace(":", "").Replace(" ", "_") & "_" & Mail.DBID & ".eml")
             Mail.GesamteEmail.Save(Zielpfad)
             ' When the ticket database kind is "my", backslashes are doubled before a path is
             ' stored. Every write or match of ArchivPfad applies the same doubling, or the path
@@ -122,6 +122,9 @@ Public Class clMailsSenden
                         ' Postausgang throws here and the source stays in Offen.
                         File.Copy(datei, zielpfad_ziel)
                         File.Delete(datei)
+                        ' A file renamed after a failed first attempt is stored under its name
+                        ' without "Versuch1".
+                        datei = Path.Combine(zielordner, dateiname.Replace("Versuch1", "") & ".eml")
                         If core.db.Ticket.art = "my" Then
                             datei = datei.Replace("\", "\\")
                             zielpfad_ziel = zielpfad_ziel.Replace("\", "\\")

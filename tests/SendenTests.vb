@@ -61,6 +61,15 @@ Public Class SendenTests
         Dim Pfad = Wert("Select ArchivPfad from Emails where ID=@p0", Ausgang.DBID)
         Assert.Equal(Path.Combine(Postfach.MailArchiv, "Postausgang"), Path.GetDirectoryName(Pfad))
         Assert.True(File.Exists(Pfad))
+
+        ' The first attempt fails, the second goes out: ArchivPfad follows the renamed file.
+        Ausgang = NeueAusgehendeMail(Postfach)
+        Mail.SendMail(Postfach, Ausgang)
+        Postfach.Postausgang.Port = 1
+        Mail.SendMailFromServer(Postfach)
+        Postfach.Postausgang.Port = SmtpPort
+        Mail.SendMailFromServer(Postfach)
+        Assert.True(File.Exists(Wert("Select ArchivPfad from Emails where ID=@p0", Ausgang.DBID)))
     End Sub
 
     <Fact>
