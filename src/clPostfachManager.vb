@@ -196,7 +196,7 @@ Public Class clPostfachManager
         Dim memstr As New MemoryStream()
         Dim xs As New XmlSerializer(rechte.GetType)
         xs.Serialize(memstr, rechte)
-        Dim s As String = Encoding.UTF8.GetString(memstr.GetBuffer())
+        Dim s As String = Encoding.UTF8.GetString(memstr.ToArray())
         memstr.Close()
         Return s
     End Function

@@ -51,9 +51,10 @@ Public Class cl_MailIMAP
         End If
     End Sub
     Private Function GetImap(ByVal anmeldung As cl_Mail_Postfach) As Limilabs.Client.IMAP.Imap
+        Dim imap As Limilabs.Client.IMAP.Imap = Nothing
         Try
 
-            Dim imap As New Limilabs.Client.IMAP.Imap()
+            imap = New Limilabs.Client.IMAP.Imap()
             If anmeldung.Posteingang.SSL = True Then
                 If anmeldung.Posteingang.Port > 0 Then
                     imap.ConnectSSL(anmeldung.Posteingang.Server, anmeldung.Posteingang.Port)
@@ -83,6 +84,7 @@ Public Class cl_MailIMAP
 
         Catch ex As Exception
             SYRINEXLog.Write(ex, Me)
+            If imap IsNot Nothing Then imap.Dispose()
             GoTo Ende
         End Try
         Exit Function
@@ -157,6 +159,7 @@ Ende:
     Public Function GetMailBody(anmeldung As cl_Mail_Postfach, UID As Long) As String Implements iSYRINEXMailReceiver.GetMailBody
         GetMailBody = ""
         Using Imap = GetImap(anmeldung)
+            If Imap Is Nothing Then Return ""
 
             Dim _bodyStructure = Imap.GetBodyStructureByUID(UID)
             If _bodyStructure.Html IsNot Nothing Then
@@ -178,7 +181,10 @@ Ende:
         End Using
     End Sub
     Public Function GetFolders(anmeldung As cl_Mail_Postfach) As String
-        Return String.Join(";", GetImap(anmeldung).GetFolders)
+        Using imap = GetImap(anmeldung)
+            If imap Is Nothing Then Return ""
+            Return String.Join(";", imap.GetFolders)
+        End Using
 
     End Function
 End Class

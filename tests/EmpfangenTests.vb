@@ -117,5 +117,6 @@ Public Class EmpfangenTests
         Dim Imap As New cl_MailIMAP
         Assert.Equal("<p>als Html</p>", Imap.GetMailBody(NeuesPostfach(), UIDs(0).Id).Trim)
         Assert.Equal("nur Text", Imap.GetMailBody(NeuesPostfach(), UIDs(1).Id).Trim)
+        Assert.Equal("", Imap.GetMailBody(Mail.GetPostfach(NeuesPostfachID(PostfachPasswort:="falsch")), UIDs(1).Id))
     End Sub
 End Class

@@ -48,7 +48,9 @@ Public Class PostfachTests
         Dim Regeln = New cl_Mail_Postfach().Regeln
         Regeln(3).Checked = True
         Regeln(5).Checked = True
-        Sql("Update Postfaecher set Regeln=@p0 where ID=@p1", Mail.GetRegelXML(Regeln), id)
+        Dim Xml = Mail.GetRegelXML(Regeln)
+        Assert.DoesNotContain(vbNullChar, Xml)
+        Sql("Update Postfaecher set Regeln=@p0 where ID=@p1", Xml, id)
         Assert.Equal({False, False, False, True, False, True}, Mail.GetPostfach(id).Regeln.Select(Function(r) r.Checked))
     End Sub
 
@@ -67,5 +69,6 @@ Public Class PostfachTests
             If Not Wurzel.GetSubfolders().Any(Function(f) f.Name = "Rechnungen") Then Wurzel.Create("Rechnungen", True)
         End Using
         Assert.Contains("Rechnungen", Mail.TestPostfaecher(NeuesPostfach()).Split(";"c))
+        Assert.Equal("", Mail.TestPostfaecher(Mail.GetPostfach(NeuesPostfachID(PostfachPasswort:="falsch"))))
     End Sub
 End Class
