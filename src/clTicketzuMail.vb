@@ -215,7 +215,7 @@ Public Class clTicketzuMail
             orte = doc.FindAll("[KompletterVerlauf]", SearchOptions.None)
             If orte.Length = 0 Then
                 orte = doc.FindAll("[KompletterVerlaufMitHeader]", SearchOptions.None)
-                MitHeader = True
+                MitHeader = orte.Length > 0
             End If
             If orte.Length = 0 Then
                 orte = doc.FindAll("[KompletterVerlauf_OhneEigeneEmails]", SearchOptions.None)

@@ -96,6 +96,7 @@ Public Class TicketTests
         Assert.Matches("A:Drucker druckt nicht\.\s+V:.*Max\s+Toner fehlt\.\s+.*Erika\s+Drucker druckt nicht\.", Inhalt.Replace(vbLf, " "))
         Assert.Equal(1, Ergebnis.Anhaenge.Length)
         Assert.Equal({"/nicht/da.pdf"}, Ergebnis.AnhaengeNichtVerfuegbar)
+        Assert.Equal("V:Toner fehlt." & vbLf & "Drucker druckt nicht.", Text(New clTicketzuMail().buildMailBody(TicketsID, "{\rtf1 V:[KompletterVerlauf_OhneEigeneEmails]}")).Replace(vbCr, "").Trim)
     End Sub
 
     <Fact>
