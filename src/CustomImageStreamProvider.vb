@@ -14,6 +14,7 @@ Public Class CustomImageStreamProvider
         Dim stream As IO.Stream = webResponse.GetResponseStream()
         Dim memStream As New IO.MemoryStream(CInt(Math.Max(webResponse.ContentLength, 0)))
         stream.CopyTo(memStream)
+        webResponse.Close()
         ' Position the cursor to the beginning of the stream for it to be 
         ' properly read at its destination (PictureEdit, RichEditDocumentServer, etc.).
         memStream.Seek(0, IO.SeekOrigin.Begin)

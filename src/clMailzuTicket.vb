@@ -28,7 +28,7 @@ Public Class clMailzuTicket
                         ' 11 leaves the 32 characters after the marker, the length of a GUID
                         ' written without hyphens.
                         Dim GUID As String = MailText.Substring(MailText.IndexOf("TicketGUID:"))
-                        If GUID.Length > 43 Then
+                        If GUID.Length >= 43 Then
                             GUID = GUID.Substring(0, 43)
                             GUID = GUID.Remove(0, 11)
                             Dim dtt As DataTable = db.Ticket.SQLausführen("Select ID,TicketNr from Ticket where GUID=@GUID", {New SqlParameter With {.ParameterName = "@GUID", .Value = GUID}})
@@ -38,7 +38,7 @@ Public Class clMailzuTicket
                         End If
                     Else
                         ' The subject is checked only when the body holds no "TicketGUID:" marker.
-                        If Mail.Bezeichnung.Contains("[TicketNr.") And Mail.Bezeichnung.Contains("]") Then
+                        If Mail.Bezeichnung.Contains("[TicketNr.") And Mail.Bezeichnung.IndexOf("]", Mail.Bezeichnung.IndexOf("[TicketNr.") + 1) > 0 Then
                             Dim TicketNr As String = ""
                             ' Adding 10 skips the "[TicketNr." prefix, which is 10 characters
                             ' long.

@@ -29,14 +29,14 @@ Public Class clOrdnerVerwaltung
                 zielordner = Path.Combine(zielordner, dateiname)
                 If File.Exists(zielordner) Then Exit Sub
                 File.Copy(currentpath, zielordner)
-                ' The source is deleted and ArchivPfad updated only after the copy is found at the
-                ' target. Otherwise the row keeps pointing at the original file.
+                ' ArchivPfad is updated and then the source deleted only after the copy is found at
+                ' the target. Otherwise the row keeps pointing at the original file.
                 If File.Exists(zielordner) Then
-                    File.Delete(currentpath)
                     If db.Ticket.art = "my" Then
                         zielordner = zielordner.Replace("\", "\\")
                     End If
                     db.Ticket.SQLausführen($"Update Emails set ArchivPfad=@ArchivPfad where ID={MailID}", {New SqlClient.SqlParameter With {.ParameterName = "@ArchivPfad", .Value = zielordner}})
+                    File.Delete(currentpath)
                 End If
             End If
         Catch ex As Exception

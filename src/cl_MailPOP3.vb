@@ -10,8 +10,9 @@ Public Class cl_MailPOP3
         End Using
     End Function
     Private Function GetPOP3(ByVal anmeldung As cl_Mail_Postfach) As Limilabs.Client.POP3.Pop3
+        Dim imap As Limilabs.Client.POP3.Pop3 = Nothing
         Try
-            Dim imap As New Limilabs.Client.POP3.Pop3()
+            imap = New Limilabs.Client.POP3.Pop3()
             If anmeldung.Posteingang.SSL = True Then
                 If anmeldung.Posteingang.Port > 0 Then imap.ConnectSSL(anmeldung.Posteingang.Server, anmeldung.Posteingang.Port) Else imap.ConnectSSL(anmeldung.Posteingang.Server)
             Else
@@ -28,6 +29,7 @@ Public Class cl_MailPOP3
 
         Catch ex As Exception
             SYRINEXLog.Write(ex, Me)
+            If imap IsNot Nothing Then imap.Dispose()
             GoTo Ende
         End Try
         Exit Function
@@ -48,6 +50,7 @@ Ende:
             End Using
             Return Mails.ToArray
         Catch ex As Exception
+            SYRINEXLog.Write(ex, Me)
             GoTo Ende
         End Try
 Ende:
