@@ -4,10 +4,9 @@ Imports System.IO
 Public Class AES_versschlüsseln
     Public Function Verschlüsseln(ByVal text As String, ByVal passwort As String) As String
         Dim AES As New System.Security.Cryptography.RijndaelManaged
-        Dim Hash_SHA256 As New System.Security.Cryptography.MD5CryptoServiceProvider
-        Dim hash() As Byte
-        hash = Hash_SHA256.ComputeHash(System.Text.Encoding.UTF8.GetBytes(passwort))
-        Hash_SHA256.Clear()
+        Dim Hash_MD5 As New System.Security.Cryptography.MD5CryptoServiceProvider
+        Dim hash() As Byte = Hash_MD5.ComputeHash(System.Text.Encoding.UTF8.GetBytes(passwort))
+        Hash_MD5.Clear()
         AES.Key = hash
         AES.GenerateIV()
         Dim IV() As Byte = AES.IV
@@ -25,20 +24,18 @@ Public Class AES_versschlüsseln
         Try
             Dim AES As New System.Security.Cryptography.RijndaelManaged
             Dim IV_len As Integer = 16
-            Dim Hash_SHA256 As New System.Security.Cryptography.MD5CryptoServiceProvider
-            Dim hash() As Byte
-            hash = Hash_SHA256.ComputeHash(System.Text.Encoding.UTF8.GetBytes(passwort))
-            Hash_SHA256.Clear()
+            Dim Hash_MD5 As New System.Security.Cryptography.MD5CryptoServiceProvider
+            Dim hash() As Byte = Hash_MD5.ComputeHash(System.Text.Encoding.UTF8.GetBytes(passwort))
+            Hash_MD5.Clear()
             Dim data As Byte() = Convert.FromBase64String(text)
             Dim ms As New MemoryStream(data)
-            Dim IV(15) As Byte
+            Dim IV(IV_len - 1) As Byte
             ms.Read(IV, 0, IV_len)
             AES.IV = IV
             AES.Key = hash
             Dim cs As New CryptoStream(ms, AES.CreateDecryptor(), CryptoStreamMode.Read)
             Dim text_(CInt(ms.Length) - IV_len) As Byte
-            Dim Anzahl As Integer = 0
-            Anzahl = cs.Read(text_, 0, text_.Length)
+            Dim Anzahl As Integer = cs.Read(text_, 0, text_.Length)
             Entschlüsseln = System.Text.Encoding.UTF8.GetString(text_, 0, Anzahl)
             cs.Close()
             AES.Clear()
