@@ -65,51 +65,32 @@ Public Class clPostfachManager
                         .PosteingangProtokoll = cl_Mail_Postfach.MailVerbindungsProtokoll.POP3
                 End Select
                 'Posteingang
-                Dim PosteingangServer As String = pM_DBHilfe.GetValueString(t.Rows(cnt)("Posteingang_Server"), "")
-                Dim PosteingangBenutzer As String = pM_DBHilfe.GetValueString(t.Rows(cnt)("Posteingang_Benutzer"), "")
-                Dim PosteingangPasswort As String = pM_DBHilfe.GetValueString(t.Rows(cnt)("Posteingang_Passwort"), "")
-                Dim PosteingangPort As Integer = pM_DBHilfe.GetValueInteger(t.Rows(cnt)("Posteingang_Port"), 0)
-                Dim PosteingangSSL As Boolean = pM_DBHilfe.GetValueBoolean(t.Rows(cnt)("Posteingang_SSLAktiviert"), False)
-                Dim vorzeigenLOSTLS As Boolean = pM_DBHilfe.GetValueBoolean(t.Rows(cnt)("Posteingang_STARTSSL"), False)
-
-                .Posteingang.Server = PosteingangServer
-                .Posteingang.Benutzer = PosteingangBenutzer
-                .Posteingang.Passwort = AES.Entschlüsseln(PosteingangPasswort, "<MAIL_PASSWORT_SCHLUESSEL>")
-                .Posteingang.Port = PosteingangPort
-                .Posteingang.SSL = PosteingangSSL
-                .Posteingang.STARTTLS = vorzeigenLOSTLS
+                .Posteingang.Server = pM_DBHilfe.GetValueString(t.Rows(cnt)("Posteingang_Server"), "")
+                .Posteingang.Benutzer = pM_DBHilfe.GetValueString(t.Rows(cnt)("Posteingang_Benutzer"), "")
+                .Posteingang.Passwort = AES.Entschlüsseln(pM_DBHilfe.GetValueString(t.Rows(cnt)("Posteingang_Passwort"), ""), "<MAIL_PASSWORT_SCHLUESSEL>")
+                .Posteingang.Port = pM_DBHilfe.GetValueInteger(t.Rows(cnt)("Posteingang_Port"), 0)
+                .Posteingang.SSL = pM_DBHilfe.GetValueBoolean(t.Rows(cnt)("Posteingang_SSLAktiviert"), False)
+                .Posteingang.STARTTLS = pM_DBHilfe.GetValueBoolean(t.Rows(cnt)("Posteingang_STARTSSL"), False)
 
                 'Postausgang
-                Dim PostausgangServer As String = pM_DBHilfe.GetValueString(t.Rows(cnt)("Postausgang_Server"), "")
-                Dim PostausgangBenutzer As String = pM_DBHilfe.GetValueString(t.Rows(cnt)("Postausgang_Benutzer"), "")
-                Dim PostausgangPasswort As String = pM_DBHilfe.GetValueString(t.Rows(cnt)("Postausgang_Passwort"), "")
-                Dim PostausgangPort As Integer = pM_DBHilfe.GetValueInteger(t.Rows(cnt)("Postausgang_Port"), 0)
-                Dim PostausgangSSL As Boolean = pM_DBHilfe.GetValueBoolean(t.Rows(cnt)("Postausgang_SSLAktiviert"), False)
-
-                .Postausgang.Server = PostausgangServer
-                .Postausgang.Benutzer = PostausgangBenutzer
-                .Postausgang.Passwort = AES.Entschlüsseln(PostausgangPasswort, "<MAIL_PASSWORT_SCHLUESSEL>")
-                .Postausgang.Port = PostausgangPort
-                .Postausgang.SSL = PostausgangSSL
+                .Postausgang.Server = pM_DBHilfe.GetValueString(t.Rows(cnt)("Postausgang_Server"), "")
+                .Postausgang.Benutzer = pM_DBHilfe.GetValueString(t.Rows(cnt)("Postausgang_Benutzer"), "")
+                .Postausgang.Passwort = AES.Entschlüsseln(pM_DBHilfe.GetValueString(t.Rows(cnt)("Postausgang_Passwort"), ""), "<MAIL_PASSWORT_SCHLUESSEL>")
+                .Postausgang.Port = pM_DBHilfe.GetValueInteger(t.Rows(cnt)("Postausgang_Port"), 0)
+                .Postausgang.SSL = pM_DBHilfe.GetValueBoolean(t.Rows(cnt)("Postausgang_SSLAktiviert"), False)
 
                 'Regeln
                 .Regeln = GetRegeln(pM_DBHilfe.GetValueString(t.Rows(cnt)("Regeln"), ""))
-                Dim Emailvorlage As Integer = pM_DBHilfe.GetValueInteger(t.Rows(cnt)("Emailvorlage"), 0)
-                .StandardEmailvorlage = Emailvorlage
+                .StandardEmailvorlage = pM_DBHilfe.GetValueInteger(t.Rows(cnt)("Emailvorlage"), 0)
 
                 'AutoImport
-                Dim AutoImport As Boolean = pM_DBHilfe.GetValueBoolean(t.Rows(cnt)("AutoImport"), False)
-                Dim AutoImport_Gruppen As String = pM_DBHilfe.GetValueString(t.Rows(cnt)("AutoImport_Gruppen"), "")
-                Dim AutoImport_Mitarbeiter As String = pM_DBHilfe.GetValueString(t.Rows(cnt)("AutoImport_Mitarbeiter"), "")
-                .AutoImport = AutoImport
-                .AutoImport_Gruppen = StrinToArray(AutoImport_Gruppen)
-                .AutoImport_Mitarbeiter = StrinToArray(AutoImport_Mitarbeiter)
+                .AutoImport = pM_DBHilfe.GetValueBoolean(t.Rows(cnt)("AutoImport"), False)
+                .AutoImport_Gruppen = StringToArray(pM_DBHilfe.GetValueString(t.Rows(cnt)("AutoImport_Gruppen"), ""))
+                .AutoImport_Mitarbeiter = StringToArray(pM_DBHilfe.GetValueString(t.Rows(cnt)("AutoImport_Mitarbeiter"), ""))
 
                 'AutoResponse
-                Dim AutoResponseSenden As Boolean = pM_DBHilfe.GetValueBoolean(t.Rows(cnt)("AutoResponseSenden"), False)
-                Dim AutoResponseVorlageID As Integer = pM_DBHilfe.GetValueInteger(t.Rows(cnt)("AutoResponseVorlageID"), 0)
-                .AutoResponseSenden = AutoResponseSenden
-                .AutoResponseVorlageID = AutoResponseVorlageID
+                .AutoResponseSenden = pM_DBHilfe.GetValueBoolean(t.Rows(cnt)("AutoResponseSenden"), False)
+                .AutoResponseVorlageID = pM_DBHilfe.GetValueInteger(t.Rows(cnt)("AutoResponseVorlageID"), 0)
 
 
                 'Ordner
@@ -170,8 +151,7 @@ Public Class clPostfachManager
         End If
         Dim Befehl As String = "Insert Into Emailordner (PostfachID,Sort,Bezeichnung) VALUES "
         Befehl &= String.Format("({0},{1},'{2}')", PostfachID, Sort, Bezeichnung.Replace("'", "''"))
-        Dim OrdnerIDNeu As Integer = SYRINEXConvert.ToInt(db.Ticket.SQLausführen(Befehl, False).Rows(0)(0))
-        Return OrdnerIDNeu
+        Return SYRINEXConvert.ToInt(db.Ticket.SQLausführen(Befehl, False).Rows(0)(0))
     End Function
 
 
@@ -180,7 +160,7 @@ Public Class clPostfachManager
         If Regeln = "" Then
             Return dummy.Regeln
         Else
-            Dim t() As clRegel = DeserializeRechte(Regeln)
+            Dim t() As clRegel = DeserializeRegeln(Regeln)
             For Each r As clRegel In t
                 For RegelCount = 0 To dummy.Regeln.Count - 1
                     If dummy.Regeln(RegelCount).Name = r.Name Then
@@ -201,7 +181,7 @@ Public Class clPostfachManager
         Return s
     End Function
 
-    Private Function DeserializeRechte(xml As String) As clRegel()
+    Private Function DeserializeRegeln(xml As String) As clRegel()
         Dim obj(0) As clRegel
         Dim xs As New XmlSerializer(obj.GetType)
         Dim memstr As New MemoryStream(Encoding.UTF8.GetBytes(xml))
@@ -210,10 +190,9 @@ Public Class clPostfachManager
         Return retObj
     End Function
 
-    Private Function StrinToArray(str As String) As Integer()
+    Private Function StringToArray(str As String) As Integer()
         Dim Teile() As String = str.Split(New Char() {";"c}, System.StringSplitOptions.RemoveEmptyEntries)
-        Dim intarray() As Integer = Array.ConvertAll(Teile, New Converter(Of String, Integer)(AddressOf StringToInteger))
-        Return intarray
+        Return Array.ConvertAll(Teile, New Converter(Of String, Integer)(AddressOf StringToInteger))
     End Function
 
     Public Function StringToInteger(st As String) As Integer

@@ -35,8 +35,8 @@ Public Class cl_Mail_Postfach
     Public Property Regeln As clRegel()
 
     Public Function Regel(Name As RegelNamen) As Boolean
-        For Each rechte In Regeln
-            If CInt(rechte.Name) = Name Then Return rechte.Checked
+        For Each r In Regeln
+            If CInt(r.Name) = Name Then Return r.Checked
         Next
         Return False
     End Function
@@ -71,26 +71,20 @@ Public Class cl_Mail_Postfach
     End Function
 
     Public Sub New()
-        Dim lstPF As New List(Of clRegel)
+        Dim lstRegeln As New List(Of clRegel)
         '0
-        Dim DefaultRegelEmailsLöschen As New clRegel With {.Name = RegelNamen.EmailsLöschen, .Bezeichnung = "E-Mails nach Bearbeitung von Server löschen", .Checked = False}
-        lstPF.Add(DefaultRegelEmailsLöschen)
+        lstRegeln.Add(New clRegel With {.Name = RegelNamen.EmailsLöschen, .Bezeichnung = "E-Mails nach Bearbeitung von Server löschen", .Checked = False})
         '1
-        Dim DefaultRegelJedeEmailAlsNeuesTicket As New clRegel With {.Name = RegelNamen.JedeEmailAlsNeuesTicket, .Bezeichnung = "Für jede E-Mail ein neues Ticket anlegen.", .Checked = False}
-        lstPF.Add(DefaultRegelJedeEmailAlsNeuesTicket)
+        lstRegeln.Add(New clRegel With {.Name = RegelNamen.JedeEmailAlsNeuesTicket, .Bezeichnung = "Für jede E-Mail ein neues Ticket anlegen.", .Checked = False})
         '2
-        Dim DefaultRegelAdressenAnlegen As New clRegel With {.Name = RegelNamen.AdressenAnlegen, .Bezeichnung = "Adresse anlegen wenn nicht gefunden (Vorsicht Duplikate)", .Checked = False}
-        lstPF.Add(DefaultRegelAdressenAnlegen)
+        lstRegeln.Add(New clRegel With {.Name = RegelNamen.AdressenAnlegen, .Bezeichnung = "Adresse anlegen wenn nicht gefunden (Vorsicht Duplikate)", .Checked = False})
         '3
-        Dim DefaultRegelExchangeMode As New clRegel With {.Name = RegelNamen.ExchangeMode, .Bezeichnung = "ExchangeMode (nur wenn E-Mails doppelt)", .Checked = False}
-        lstPF.Add(DefaultRegelExchangeMode)
+        lstRegeln.Add(New clRegel With {.Name = RegelNamen.ExchangeMode, .Bezeichnung = "ExchangeMode (nur wenn E-Mails doppelt)", .Checked = False})
         '4
-        Dim DefaultRegelBeimSendenInManagerKontakt As New clRegel With {.Name = RegelNamen.BeimSendenInManagerKontakt, .Bezeichnung = "E-Mails beim Senden in Manager Kontakte eintragen", .Checked = False}
-        lstPF.Add(DefaultRegelBeimSendenInManagerKontakt)
+        lstRegeln.Add(New clRegel With {.Name = RegelNamen.BeimSendenInManagerKontakt, .Bezeichnung = "E-Mails beim Senden in Manager Kontakte eintragen", .Checked = False})
         '5
-        Dim DefaultEmailsNurVonServerSenden As New clRegel With {.Name = RegelNamen.EmailsNurVonServerSenden, .Bezeichnung = "E-Mails werden vom Server versendet, nicht von den Clients.", .Checked = False}
-        lstPF.Add(DefaultEmailsNurVonServerSenden)
+        lstRegeln.Add(New clRegel With {.Name = RegelNamen.EmailsNurVonServerSenden, .Bezeichnung = "E-Mails werden vom Server versendet, nicht von den Clients.", .Checked = False})
 
-        _Regeln = lstPF.ToArray
+        _Regeln = lstRegeln.ToArray
     End Sub
 End Class
