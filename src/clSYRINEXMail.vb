@@ -2,7 +2,7 @@ Public Class clSYRINEXMail
     Public Event WorkEvents(Info As String)
     Private PostfachManager As New clPostfachManager
     Private WithEvents MailsEmpfangen As New clMailsEmpfangen
-    Private MailsSeden As New clMailsSenden
+    Private MailsSenden As New clMailsSenden
     Public Sub sSchnellBeenden()
         mPublic.SchnellBeenden = True
     End Sub
@@ -34,10 +34,10 @@ Public Class clSYRINEXMail
         Return convert.GetMailByFile(pfad)
     End Function
     Public Function SendMail(Anmeldung As cl_Mail_Postfach, Mail As cl_SYRINEXMail_Inhalt) As String
-        Return MailsSeden.SendMail(Anmeldung, Mail)
+        Return MailsSenden.SendMail(Anmeldung, Mail)
     End Function
     Public Sub SendMailFromServer(Anmeldung As cl_Mail_Postfach)
-        MailsSeden.SendMailFromServer(Anmeldung)
+        MailsSenden.SendMailFromServer(Anmeldung)
     End Sub
     Public Function TestPostfaecher(Postfach As cl_Mail_Postfach) As String
         Dim Ordner As New clOrdnerVerwaltung

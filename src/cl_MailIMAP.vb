@@ -42,8 +42,6 @@ Public Class cl_MailIMAP
 
     End Function
     Private Sub Validate(ByVal sender As Object, ByVal e As ServerCertificateValidateEventArgs)
-        Dim ValidSubject = e.Certificate.Subject
-
         If e.SslPolicyErrors = System.Net.Security.SslPolicyErrors.None Then
             e.IsValid = True 'remember to set this when everything is fine with the certificate
         Else

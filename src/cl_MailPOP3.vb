@@ -10,26 +10,26 @@ Public Class cl_MailPOP3
         End Using
     End Function
     Private Function GetPOP3(ByVal anmeldung As cl_Mail_Postfach) As Limilabs.Client.POP3.Pop3
-        Dim imap As Limilabs.Client.POP3.Pop3 = Nothing
+        Dim pop3 As Limilabs.Client.POP3.Pop3 = Nothing
         Try
-            imap = New Limilabs.Client.POP3.Pop3()
+            pop3 = New Limilabs.Client.POP3.Pop3()
             If anmeldung.Posteingang.SSL = True Then
-                If anmeldung.Posteingang.Port > 0 Then imap.ConnectSSL(anmeldung.Posteingang.Server, anmeldung.Posteingang.Port) Else imap.ConnectSSL(anmeldung.Posteingang.Server)
+                If anmeldung.Posteingang.Port > 0 Then pop3.ConnectSSL(anmeldung.Posteingang.Server, anmeldung.Posteingang.Port) Else pop3.ConnectSSL(anmeldung.Posteingang.Server)
             Else
 
-                If anmeldung.Posteingang.Port > 0 Then imap.Connect(anmeldung.Posteingang.Server, anmeldung.Posteingang.Port) Else imap.Connect(anmeldung.Posteingang.Server)
+                If anmeldung.Posteingang.Port > 0 Then pop3.Connect(anmeldung.Posteingang.Server, anmeldung.Posteingang.Port) Else pop3.Connect(anmeldung.Posteingang.Server)
             End If
 
-            imap.UseBestLogin(anmeldung.Posteingang.Benutzer, anmeldung.Posteingang.Passwort)
-            If imap.Connected = True Then
-                GetPOP3 = imap
+            pop3.UseBestLogin(anmeldung.Posteingang.Benutzer, anmeldung.Posteingang.Passwort)
+            If pop3.Connected = True Then
+                GetPOP3 = pop3
             Else
                 GetPOP3 = Nothing
             End If
 
         Catch ex As Exception
             SYRINEXLog.Write(ex, Me)
-            If imap IsNot Nothing Then imap.Dispose()
+            If pop3 IsNot Nothing Then pop3.Dispose()
             GoTo Ende
         End Try
         Exit Function
@@ -39,9 +39,9 @@ Ende:
     Public Function GetMails(ByVal anmeldung As cl_Mail_Postfach) As cl_SYRINEXMail_Inhalt()
         Try
             Dim Mails As New List(Of cl_SYRINEXMail_Inhalt)
-            Using imap As Limilabs.Client.POP3.Pop3 = GetPOP3(anmeldung)
-                For Each uid As String In imap.GetAll
-                    Dim msg As Byte() = imap.GetMessageByUID(uid)
+            Using pop3 As Limilabs.Client.POP3.Pop3 = GetPOP3(anmeldung)
+                For Each uid As String In pop3.GetAll
+                    Dim msg As Byte() = pop3.GetMessageByUID(uid)
                     Dim builder As IMailBuilder = New MailBuilder()
                     Dim email As Limilabs.Mail.IMail = builder.CreateFromEml(msg)
                     Mails.Add(MailtoSYRINEXMail(email, uid))
@@ -59,10 +59,10 @@ Ende:
         Return Nothing
     End Function
     Public Sub DeleteMails(anmeldung As cl_Mail_Postfach, UIDS() As String)
-        Using imap As Limilabs.Client.POP3.Pop3 = GetPOP3(anmeldung)
-            If imap IsNot Nothing Then
+        Using pop3 As Limilabs.Client.POP3.Pop3 = GetPOP3(anmeldung)
+            If pop3 IsNot Nothing Then
                 For Each uid As String In UIDS
-                    imap.DeleteMessageByUID(uid)
+                    pop3.DeleteMessageByUID(uid)
                 Next
             End If
         End Using
