@@ -13,7 +13,6 @@ Public Class clMailFromFile
     End Function
     Public Function OpenMailFile(ByVal pfad As String) As String
         Dim email As Limilabs.Mail.IMail = New MailBuilder().CreateFromEmlFile(pfad)
-        Dim HTML = email.GetBodyAsHtml(True)
-        Return HTML
+        Return email.GetBodyAsHtml(True)
     End Function
 End Class

@@ -67,10 +67,7 @@ Public Class clMailsConverter
 
         For Each e In Mail.Visuals
             Dim visu As Limilabs.Mail.MIME.MimeData = builder.AddVisual(e)
-            Dim ID As String = IO.Path.GetFileName(e)
-
-
-            visu.ContentId = ID
+            visu.ContentId = IO.Path.GetFileName(e)
 
         Next
 

@@ -55,7 +55,7 @@ Public Class clMailsSenden
             If Core.db.Ticket.art = "my" Then Zielpfad = Zielpfad.Replace("\", "\\")
             Dim SpecialFolderID_gesendet As Integer = Anmeldung.GetSpecialFolderID(cl_Mail_Postfach.SpecialFolders.Postausgang)
 
-            Dim sql As List(Of SqlClient.SqlParameter) = New List(Of SqlParameter)
+            Dim sql As New List(Of SqlParameter)
             sql.Add(New SqlParameter With {.ParameterName = "@Empfangen", .Value = Date.Now})
             sql.Add(New SqlParameter With {.ParameterName = "@ArchivPfad", .Value = Zielpfad})
             sql.Add(New SqlParameter With {.ParameterName = "@Gesendet", .Value = 1})

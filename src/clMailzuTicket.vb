@@ -39,10 +39,9 @@ Public Class clMailzuTicket
                     Else
                         ' The subject is checked only when the body holds no "TicketGUID:" marker.
                         If Mail.Bezeichnung.Contains("[TicketNr.") And Mail.Bezeichnung.IndexOf("]", Mail.Bezeichnung.IndexOf("[TicketNr.") + 1) > 0 Then
-                            Dim TicketNr As String = ""
                             ' Adding 10 skips the "[TicketNr." prefix, which is 10 characters
                             ' long.
-                            TicketNr = Mail.Bezeichnung.Remove(0, Mail.Bezeichnung.IndexOf("[TicketNr.") + 10)
+                            Dim TicketNr As String = Mail.Bezeichnung.Remove(0, Mail.Bezeichnung.IndexOf("[TicketNr.") + 10)
                             TicketNr = TicketNr.Remove(TicketNr.IndexOf("]"))
                             If TicketNr.Contains("-") Then
                                 ' Only the part before the first "-" is looked up, e.g.
@@ -180,7 +179,7 @@ Public Class clMailzuTicket
                 Ticket.AdresseID = adr
                 unterticket.Adresse = adr
             ElseIf anmeldung IsNot Nothing AndAlso anmeldung.Regel(cl_Mail_Postfach.RegelNamen.AdressenAnlegen) AndAlso Mail.GesamteEmail.Sender IsNot Nothing Then
-                Dim senderName As String = CType(Mail.GesamteEmail.Sender, MailAddress).Name
+                Dim senderName As String = Mail.GesamteEmail.Sender.Name
                 Dim sqlpa(1) As SqlClient.SqlParameter
                 If senderName Is Nothing Then
                     sqlpa(0) = New SqlParameter With {.ParameterName = "@Name", .Value = DBNull.Value}
@@ -297,8 +296,7 @@ Public Class clMailzuTicket
 
     Public Function MailZuTicket(ByRef Ticket As clTemplateTicket) As Integer
         Dim ts As New clTicketSpeichern
-        Dim erg As Integer = ts.TicketSpeichern(Ticket)
-        Return erg
+        Return ts.TicketSpeichern(Ticket)
     End Function
 
 End Class

@@ -186,8 +186,8 @@ Public Class clTicketzuMail
                     End If
                 End If
             Else
-                Dim zettf As New cl_TicketTexteFunktionen
-                Dim AktRTF As String = zettf.AllesNeuAufBauen(unterticket, False, False, False, "", True)
+                Dim TexteFunktionen As New cl_TicketTexteFunktionen
+                Dim AktRTF As String = TexteFunktionen.AllesNeuAufBauen(unterticket, False, False, False, "", True)
                 doc.InsertRtfText(orte(0).Start, AktRTF)
             End If
         End If
@@ -245,8 +245,8 @@ Public Class clTicketzuMail
             If orte.Length > 0 Then
                 doc.Delete(orte(0))
                 If unterticket > 0 Then
-                    Dim zettf As New cl_TicketTexteFunktionen
-                    Dim AktRTF As String = zettf.AllesNeuAufBauen(unterticket, True, MitHeader, OhneExterne, GruppenNameHeader, False)
+                    Dim TexteFunktionen As New cl_TicketTexteFunktionen
+                    Dim AktRTF As String = TexteFunktionen.AllesNeuAufBauen(unterticket, True, MitHeader, OhneExterne, GruppenNameHeader, False)
                     doc.InsertRtfText(orte(0).Start, AktRTF)
                 End If
             End If
@@ -270,8 +270,8 @@ Public Class clTicketzuMail
                 Dim dtTtext As New DevExpress.XtraRichEdit.RichEditControl
                 For Each r As DataRow In dt_ttext.Rows
 
-                    Dim zettf As New cl_TicketTexteFunktionen
-                    Dim AktRTF As String = zettf.AllesNeuAufBauen(CInt(r("ID")), True, MitHeader, False, "", False)
+                    Dim TexteFunktionen As New cl_TicketTexteFunktionen
+                    Dim AktRTF As String = TexteFunktionen.AllesNeuAufBauen(CInt(r("ID")), True, MitHeader, False, "", False)
 
                     dtTtext.Document.AppendRtfText(AktRTF)
                     dtTtext.Document.AppendText(Environment.NewLine)
@@ -354,7 +354,7 @@ Public Class clTicketzuMail
         orte = doc.FindAll("[ZEITLISTE]", SearchOptions.None)
         If orte.Length > 0 Then
             Dim dt_Zeiten As DataTable = db.Ticket.SQLausführen("select * from ticket_zeiten where Ticket_ID = " & dt_ticket.Rows(0).Item("ID").ToString & " order by Datum_von", False)
-            Dim tspZeitGesamt As String = ""
+            Dim Zeitliste As String = ""
             For i As Integer = 0 To dt_Zeiten.Rows.Count - 1
                 ' Datum_von and Datum_bis must not be null. These casts are outside any Try, so a
                 ' null aborts the whole body build.
@@ -362,10 +362,10 @@ Public Class clTicketzuMail
                 Dim bisD As Date = dt_Zeiten.Rows(i).Item("Datum_bis")
                 ' One line per time entry, ordered by start, for example "03.05.2021 08:00 - 09:30
                 ' 01:30:00".
-                tspZeitGesamt &= vonD.ToShortDateString & " " & vonD.ToShortTimeString & " - " & bisD.ToShortTimeString & " " & dt_Zeiten.Rows(i).Item("Dauer").ToString & vbNewLine
+                Zeitliste &= vonD.ToShortDateString & " " & vonD.ToShortTimeString & " - " & bisD.ToShortTimeString & " " & dt_Zeiten.Rows(i).Item("Dauer").ToString & vbNewLine
             Next
             Try
-                doc.ReplaceAll("[ZEITLISTE]", tspZeitGesamt, SearchOptions.None)
+                doc.ReplaceAll("[ZEITLISTE]", Zeitliste, SearchOptions.None)
             Catch ex As Exception
 
             End Try
@@ -440,30 +440,22 @@ Public Class clTicketzuMail
 
             orte = doc.FindAll("[AP_Anrede]", SearchOptions.None)
             If orte.Length > 0 Then
-                Dim tx As String
-                tx = SYRINEXConvert.ToStr(dt_ap.Rows(0).Item("Anrede"))
-                doc.ReplaceAll("[AP_Anrede]", tx, SearchOptions.None)
+                doc.ReplaceAll("[AP_Anrede]", SYRINEXConvert.ToStr(dt_ap.Rows(0).Item("Anrede")), SearchOptions.None)
             End If
 
             orte = doc.FindAll("[AP_Vorname]", SearchOptions.None)
             If orte.Length > 0 Then
-                Dim tx As String
-                tx = SYRINEXConvert.ToStr(dt_ap.Rows(0).Item("Vorname"))
-                doc.ReplaceAll("[AP_Vorname]", tx, SearchOptions.None)
+                doc.ReplaceAll("[AP_Vorname]", SYRINEXConvert.ToStr(dt_ap.Rows(0).Item("Vorname")), SearchOptions.None)
             End If
 
             orte = doc.FindAll("[AP_Name]", SearchOptions.None)
             If orte.Length > 0 Then
-                Dim tx As String
-                tx = SYRINEXConvert.ToStr(dt_ap.Rows(0).Item("Name"))
-                doc.ReplaceAll("[AP_Name]", tx, SearchOptions.None)
+                doc.ReplaceAll("[AP_Name]", SYRINEXConvert.ToStr(dt_ap.Rows(0).Item("Name")), SearchOptions.None)
             End If
 
             orte = doc.FindAll("[AP_Abteilung]", SearchOptions.None)
             If orte.Length > 0 Then
-                Dim tx As String
-                tx = SYRINEXConvert.ToStr(dt_ap.Rows(0).Item("Abteilung"))
-                doc.ReplaceAll("[AP_Abteilung]", tx, SearchOptions.None)
+                doc.ReplaceAll("[AP_Abteilung]", SYRINEXConvert.ToStr(dt_ap.Rows(0).Item("Abteilung")), SearchOptions.None)
             End If
         End If
 
