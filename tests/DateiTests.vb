@@ -1,7 +1,7 @@
 Imports System.Net
 Imports DevExpress.Office.Services
 
-''' <summary>Jobs 9, 12, 13 and 15: open a mail file, move a mail to a folder, encrypt, pictures for rich text.</summary>
+''' <summary>Open a mail file, move a mail to a folder, encrypt, pictures for rich text.</summary>
 Public Class DateiTests
     Public Sub New()
         Verbinden()

@@ -1,6 +1,6 @@
 Imports MimeKit
 
-''' <summary>Job 5, loading new mails, with the rules it rests on; job 14, a mail's body from the server.</summary>
+''' <summary>Loading new mails, with the rules it rests on; a mail's body from the server.</summary>
 Public Class EmpfangenTests
     Private ReadOnly Mail As New clSYRINEXMail
 

@@ -1,4 +1,4 @@
-''' <summary>Jobs 1 to 4: load mailboxes, rules as XML, test the connection, list the server's folders.</summary>
+''' <summary>Load mailboxes, rules as XML, test the connection, list the server's folders.</summary>
 Public Class PostfachTests
     Private ReadOnly Mail As New clSYRINEXMail
 

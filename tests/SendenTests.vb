@@ -1,4 +1,4 @@
-''' <summary>Jobs 7 and 8: send a mail, send the queue; with the rules and error paths they rest on.</summary>
+''' <summary>Send a mail, send the queue; with the rules and error paths they rest on.</summary>
 Public Class SendenTests
     Private ReadOnly Mail As New clSYRINEXMail
     Private Const Bild As String = "89504e470d0a1a0a0000000d4948445200000001000000010802000000907753de0000000c49444154789c63f8cfc0000003010100c9fe92ef0000000049454e44ae426082"

@@ -1,7 +1,7 @@
 Imports MimeKit
 Imports DevExpress.XtraRichEdit
 
-''' <summary>Jobs 6, 10 and 11: mail to ticket, mail from a ticket, answer and new mail texts.</summary>
+''' <summary>Mail to ticket, mail from a ticket, answer and new mail texts.</summary>
 Public Class TicketTests
     Private ReadOnly Mail As New clSYRINEXMail
 
