@@ -53,7 +53,7 @@ Public Class TicketTests
     Public Sub MailZuTicket_AdresseAusManagerOderNachRegelAdressenAnlegen()
         Verbinden(MitManager:=True)
         Dim Absender = Guid.NewGuid.ToString("N") & "@example.org"
-        Dim Fremd = CInt(db.Fremd.SQLausführen("Insert Into adressen (Name1,`E-Mail`) VALUES ('Manager GmbH','" & Absender & "')").Rows(0)(0))
+        Dim Fremd = CInt(db.Fremd.SQLausführen("Insert Into adressen (Name1,`E-Mail`) VALUES ('Manager GmbH',@EMail)", {New SqlClient.SqlParameter("@EMail", Absender)}).Rows(0)(0))
         Dim Ticket As New clTemplateTicket
         Mail.MailZuTicket(Ticket, MailVon(Absender))
         Assert.Equal(Ticket.AdresseID, CInt(Wert("Select ID from adressen where Fremd_ID=@p0", Fremd)))
